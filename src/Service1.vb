@@ -1,0 +1,12 @@
+Public Class Service1
+
+
+    Protected Overrides Sub OnStart(ByVal args() As String)
+        ' Start and stop are handed to Work, so this class holds no service logic.
+        Work.Start()
+    End Sub
+
+    Protected Overrides Sub OnStop()
+        Work.Stop()
+    End Sub
+End Class
