@@ -20,10 +20,9 @@ Public Class ServerSettingsClass
 
     Dim hInstallID As String = "Change this!"
     ''' <summary>
-    ''' Kept in step with InstallID only by its setter, so this stays empty until InstallID is
-    ''' assigned; the field initializer above does not fill it.
+    ''' Filled from the default InstallID above, and kept in step with InstallID by its setter.
     ''' </summary>
-    Public InstallIDBytes() As Byte = {}
+    Public InstallIDBytes() As Byte = System.Text.Encoding.UTF8.GetBytes(hInstallID)
 
     Dim hPort As UShort = 666
     Dim hBroadCast As Boolean = True

@@ -164,7 +164,7 @@ Module Work
                     Try
                         Using Sck As New UdpClient(New IPEndPoint(IPAI.Address, 0))
                             Sck.Ttl = Byte.MaxValue
-                            Sck.AllowNatTraversal(True)
+                            If Environment.OSVersion.Platform = PlatformID.Win32NT Then Sck.AllowNatTraversal(True)
                             Sck.EnableBroadcast = True
                             Sck.Send(StatusBytes, StatusBytes.Length, New IPEndPoint(MTargetIP, ServerSettings.Port))
                         End Using
@@ -191,7 +191,7 @@ Module Work
 
             Try
                 UDPCs(0) = New UdpClient(ServerSettings.Port, AddressFamily.InterNetwork)
-                UDPCs(0).AllowNatTraversal(True)
+                If Environment.OSVersion.Platform = PlatformID.Win32NT Then UDPCs(0).AllowNatTraversal(True)
                 UDPCs(0).EnableBroadcast = True
             Catch ex As Exception
                 Try
@@ -215,7 +215,7 @@ Module Work
 
             Try
                 UDPCs(1) = New UdpClient(ServerSettings.Port, AddressFamily.InterNetworkV6)
-                UDPCs(1).AllowNatTraversal(True)
+                If Environment.OSVersion.Platform = PlatformID.Win32NT Then UDPCs(1).AllowNatTraversal(True)
                 UDPCs(1).EnableBroadcast = True
             Catch ex As Exception
                 Try
