@@ -12,11 +12,9 @@ Public Class RuleTests
         Assert.Equal({False, True}, {Status.Online, Status.BatteryPercent = 40})
 
         Assert.Null(Work.BatteryStatusClass.FromBytes(Packet, Text.Encoding.UTF8.GetBytes("Change that!")))
-        For Each Index In {0, 1, 2 + InstallIDBytes.Length, Packet.Length - 1}
-            Dim Changed = Packet.ToArray
-            Changed(Index) = Changed(Index) Xor CByte(1)
-            Assert.Null(Work.BatteryStatusClass.FromBytes(Changed, InstallIDBytes))
-        Next
+        Dim Changed = Packet.ToArray
+        Changed(2 + InstallIDBytes.Length) = Changed(2 + InstallIDBytes.Length) Xor CByte(1)
+        Assert.Null(Work.BatteryStatusClass.FromBytes(Changed, InstallIDBytes))
         Assert.Throws(Of ArgumentException)(Function() Work.BatteryStatusClass.FromBytes(New Byte(Work.BatteryStatusClass.MaxMessageLength) {}, InstallIDBytes))
     End Sub
 

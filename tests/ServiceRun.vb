@@ -10,7 +10,8 @@ Public Class ServiceRun
     Private ReadOnly Pid As Integer
 
     ''' <summary>
-    ''' {Folder} in the settings stands for the run's folder. Settings Nothing starts with no ServerSettings.xml, in a network namespace of its own.
+    ''' {Folder} in the settings stands for the run's folder. Settings Nothing starts with no
+    ''' ServerSettings.xml, in a network namespace of its own.
     ''' </summary>
     Public Sub New(ByVal Port As Integer, ByVal Settings As String, Optional ByVal UPS As String = "Online 100")
         Me.Port = Port
@@ -41,8 +42,12 @@ Public Class ServiceRun
         Return Pid
     End Function
 
-    Public Shared Function Running(ByVal Pid As Integer) As Boolean
-        Return Directory.Exists("/proc/" & Pid)
+    Public Shared Function Exited(ByVal Pid As Integer, ByVal Seconds As Integer) As Boolean
+        For I = 0 To Seconds * 10
+            If Not Directory.Exists("/proc/" & Pid) Then Return True
+            Threading.Thread.Sleep(100)
+        Next
+        Return False
     End Function
 
     Public Sub Write(ByVal RelativePath As String, ByVal Text As String)
@@ -96,16 +101,13 @@ Public Class ServiceRun
     ''' </summary>
     Public Function [Stop]() As Boolean
         Process.Start("kill", "-TERM " & Pid).WaitForExit()
-        For I = 1 To 100
-            If Not Running(Pid) Then Return True
-            Threading.Thread.Sleep(100)
-        Next
+        If Exited(Pid, 10) Then Return True
         Process.Start("kill", "-KILL " & Pid).WaitForExit()
         Return False
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Running(Pid) Then [Stop]()
+        If Not Exited(Pid, 0) Then [Stop]()
         Directory.Delete(Folder, True)
     End Sub
 

@@ -1,5 +1,3 @@
-Imports SharedBatteryService.OutgoingMessagesClass
-
 ''' <summary>
 ''' One test a job of the service, run as mono-service runs it.
 ''' </summary>
@@ -24,12 +22,7 @@ Public Class ServiceTests
     Public Sub SecondInstanceInTheSameFolderExits()
         Using Run As New ServiceRun(16602, "<ServerType>Follower</ServerType>")
             Run.WaitFor("WorkFolder/Messages.log", "Started.")
-            Dim Second = Run.Start("lock2")
-            For I = 1 To 150
-                If Not ServiceRun.Running(Second) Then Exit For
-                Threading.Thread.Sleep(100)
-            Next
-            Assert.False(ServiceRun.Running(Second))
+            Assert.True(ServiceRun.Exited(Run.Start("lock2"), 15))
             Assert.Single(Text.RegularExpressions.Regex.Matches(Run.Read("WorkFolder/Messages.log"), "Started\."))
         End Using
     End Sub
