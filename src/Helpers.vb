@@ -1,6 +1,3 @@
-Imports System.Xml
-Imports System.Xml.Serialization
-
 ''' <summary>
 ''' Helpers shared by the service's parts.
 ''' </summary>
@@ -38,13 +35,13 @@ Public Module Helpers
 
     Public Sub ObjectFromXMLFile(Of T)(ByRef Obj As T, ByVal FileName As String)
         Using Reader As New StreamReader(FileName, Text.Encoding.UTF8)
-            Obj = New XmlSerializer(GetType(T)).Deserialize(Reader)
+            Obj = New Xml.Serialization.XmlSerializer(GetType(T)).Deserialize(Reader)
         End Using
     End Sub
 
     Public Sub ObjectToXMLFile(ByVal Obj As Object, ByVal FileName As String)
         Using Writer As New StreamWriter(FileName, False, Text.Encoding.UTF8)
-            Dim Serializer As New XmlSerializer(Obj.GetType)
+            Dim Serializer As New Xml.Serialization.XmlSerializer(Obj.GetType)
             Serializer.Serialize(Writer, Obj)
         End Using
     End Sub
@@ -54,7 +51,7 @@ Public Module Helpers
     End Function
 
     Public Function DateTimeToXMLString(ByVal Value As Date) As String
-        Return XmlConvert.ToString(Value, XmlDateTimeSerializationMode.RoundtripKind)
+        Return Xml.XmlConvert.ToString(Value, Xml.XmlDateTimeSerializationMode.RoundtripKind)
     End Function
 
     Public Function SameContentByteArray(ByVal A() As Byte, ByVal B() As Byte) As Boolean

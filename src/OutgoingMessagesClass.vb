@@ -1,5 +1,3 @@
-Imports System.Net.Mail
-
 ''' <summary>
 ''' Every message is appended to the text log in the folder given and written to the event log;
 ''' Alert messages are also mailed, and sent as SMS through mail-to-SMS gateway addresses.
@@ -71,7 +69,7 @@ Public Class OutgoingMessagesClass
         If MessageType <> MessageTypeEnum.Alert OrElse MSettings.SMTPServer = String.Empty Then Exit Sub
 
         Try
-            Using Client As New SmtpClient(MSettings.SMTPServer, MSettings.SMTPPort)
+            Using Client As New Mail.SmtpClient(MSettings.SMTPServer, MSettings.SMTPPort)
                 Client.EnableSsl = MSettings.SMTPSSL
                 If MSettings.SMTPUser <> String.Empty Then Client.Credentials = New NetworkCredential(MSettings.SMTPUser, MSettings.SMTPPassword)
                 If MSettings.MailTo <> String.Empty Then Client.Send(MSettings.MailFrom, MSettings.MailTo, Subject, Body)
