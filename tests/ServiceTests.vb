@@ -30,8 +30,7 @@ Public Class ServiceTests
     <Fact>
     Public Sub SettingsFileMissingGivesDefaultsWrittenBack()
         Using Run As New ServiceRun(666, Nothing)
-            Run.WaitFor("WorkFolder/ServerSettings.xml", "</ServerSettingsClass>")
-            Dim Written = XElement.Load(Path.Combine(Run.Folder, "WorkFolder/ServerSettings.xml"))
+            Dim Written = XElement.Parse(Run.WaitFor("WorkFolder/ServerSettings.xml", "</ServerSettingsClass>"))
             Assert.Equal({"Dictator", "true", "2000", "300", "70", "120", "90", "ShutDown"},
                          {Written.<ServerType>.Value, Written.<BroadCast>.Value, Written.<ReadFromUPS_ms>.Value, Written.<SecondsOnBatteryDictator>.Value,
                           Written.<BatteryLevelDictator>.Value, Written.<SecondsOnBatteryFollower>.Value, Written.<BatteryLevelFollower>.Value, Written.<Actions>.<ActionEnum>.Value})
@@ -44,7 +43,7 @@ Public Class ServiceTests
                                     "<Actions><ActionEnum>Sleep</ActionEnum><ActionEnum>Script</ActionEnum><ActionEnum>Hibernate</ActionEnum><ActionEnum>ShutDown</ActionEnum></Actions>" &
                                     "<BatteryLevelFollower>150</BatteryLevelFollower><SecondsOnBatteryDictator>5</SecondsOnBatteryDictator>")
             Run.WaitFor("WorkFolder/Messages.log", "Started.")
-            Dim Written = XElement.Load(Path.Combine(Run.Folder, "WorkFolder/ServerSettings.xml"))
+            Dim Written = XElement.Parse(Run.Read("WorkFolder/ServerSettings.xml"))
             Assert.Equal({"A very long ins…", "50", "100", "10"}, {Written.<InstallID>.Value, Written.<ReadFromUPS_ms>.Value, Written.<BatteryLevelFollower>.Value, Written.<SecondsOnBatteryDictator>.Value})
             Assert.Equal({"Sleep", "Script", "Hibernate"}, Written.<Actions>.<ActionEnum>.Select(Function(E) E.Value))
         End Using
