@@ -245,7 +245,7 @@ This setting only affects logging, not fex network.")>
             If hBatteryLevelDictator > 100 Then
                 hBatteryLevelDictator = 100
             End If
-            If hBatteryLevelDictator = 0 Then
+            If hBatteryLevelDictator < 0 Then
                 hBatteryLevelDictator = 0
             End If
         End Set
@@ -275,7 +275,7 @@ This setting only affects logging, not fex network.")>
             If hBatteryLevelFollower > 100 Then
                 hBatteryLevelFollower = 100
             End If
-            If hBatteryLevelFollower = 0 Then
+            If hBatteryLevelFollower < 0 Then
                 hBatteryLevelFollower = 0
             End If
         End Set

@@ -102,7 +102,7 @@ Module Work
 
             If ServerSettings.ServerType = ServerTypeEnum.Dictator Then SendStatus() Else UpdateStatusFromNetwork()
 
-            If IsActionNeeded() Then TakeAction()
+            If IsActionNeeded() Then TakeAction() Else ScriptStarted = False
 
             BatteryStatusRecSendReactTimer.Start()
 
@@ -416,6 +416,8 @@ Module Work
 
     End Function
 
+    Private ScriptStarted As Boolean
+
     Private Sub TakeAction()
 
         For Each MAction In ServerSettings.Actions
@@ -447,9 +449,10 @@ Module Work
 
                 Case ServerSettingsClass.ActionEnum.Script
 
-                    '  - if Script - run the script.
+                    '  - if Script - run the script, once while action is needed.
                     Try
-                        Process.Start(ServerSettings.ActionScript)
+                        If Not ScriptStarted Then Process.Start(ServerSettings.ActionScript)
+                        ScriptStarted = True
                     Catch ex As Exception
                         OGM.Log(OutgoingMessagesClass.MessageTypeEnum.Administrative,
                                 "Error running ActionScript.", ex.Message,
@@ -712,24 +715,24 @@ Module Work
 
                 Static MSHA As SHA1 = SHA1.Create()
 
-                If MStream.Length > MaxMessageLength Then Throw New ArgumentException("MaxMessageLength exceeded.")
+                If MStream.Length > MaxMessageLength Then Return Nothing
                 MStream.Position = 0
 
                 Dim Output As New BatteryStatusClass
 
-                Dim MByte As Byte
+                Dim MByte As Integer
 
                 MByte = MStream.ReadByte
                 Select Case MByte
                     Case 0 : Output.Online = False
                     Case 1 : Output.Online = True
-                    Case Else : Throw New ArgumentException("Online not True or False.")
+                    Case Else : Return Nothing
                 End Select
 
                 MByte = MStream.ReadByte
                 Select Case MByte
                     Case 0 To 100 : Output.BatteryPercent = MByte
-                    Case Else : Throw New ArgumentException("BatteryPercent > 100")
+                    Case Else : Return Nothing
                 End Select
 
                 Dim MInstallIDBytes(InstallIDBytes.Length - 1) As Byte

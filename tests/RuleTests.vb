@@ -15,7 +15,7 @@ Public Class RuleTests
         Dim Changed = Packet.ToArray
         Changed(2 + InstallIDBytes.Length) = Changed(2 + InstallIDBytes.Length) Xor CByte(1)
         Assert.Null(Work.BatteryStatusClass.FromBytes(Changed, InstallIDBytes))
-        Assert.Throws(Of ArgumentException)(Function() Work.BatteryStatusClass.FromBytes(New Byte(Work.BatteryStatusClass.MaxMessageLength) {}, InstallIDBytes))
+        Assert.Null(Work.BatteryStatusClass.FromBytes(New Byte(Work.BatteryStatusClass.MaxMessageLength) {}, InstallIDBytes))
     End Sub
 
     ''' <summary>
@@ -37,12 +37,14 @@ Public Class RuleTests
         Using Run As New ServiceRun(16622, "<ServerType>Follower</ServerType><ActionScript>{Folder}/action.sh</ActionScript><Actions><ActionEnum>Sleep</ActionEnum><ActionEnum>Script</ActionEnum></Actions>" &
                                            "<BatteryLevelFollower>30</BatteryLevelFollower><SecondsOnBatteryFollower>10</SecondsOnBatteryFollower>" &
                                            "<BatteryLevelDictator>90</BatteryLevelDictator><SecondsOnBatteryDictator>300</SecondsOnBatteryDictator>")
-            Run.Write("action.sh", "#!/bin/sh" & vbLf & "touch " & Run.Folder & "/script.ran" & vbLf)
+            Run.Write("action.sh", "#!/bin/sh" & vbLf & "echo ran >> " & Run.Folder & "/script.ran" & vbLf)
             Process.Start("chmod", "+x " & Run.Folder & "/action.sh").WaitForExit()
             Run.SendStatusUntil(Work.BatteryStatusClass.ToBytes(False, 40, InstallIDBytes), "40%")
             Threading.Thread.Sleep(6000)
             Assert.False(File.Exists(Run.Folder & "/script.ran"))
-            Run.WaitFor("script.ran", "")
+            Run.WaitFor("script.ran", "ran")
+            Threading.Thread.Sleep(4000)
+            Assert.Equal("ran" & vbLf, Run.Read("script.ran"))
         End Using
     End Sub
 
