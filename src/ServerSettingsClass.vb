@@ -12,7 +12,7 @@ Public Class ServerSettingsClass
     End Sub
 
 
-#Region "SMTP server settings"
+#Region "Settings"
 #Region "Variables"
     Dim hOutgoingMessagesSettings As New OutgoingMessagesClass.MessageSettingsClass()
 
@@ -34,7 +34,7 @@ Public Class ServerSettingsClass
     ''' One element, which defaults to ShutDown as the first enum value.
     ''' </summary>
     Dim hActions(0) As ActionEnum
-    Dim hScriptAction As String = String.Empty
+    Dim hActionScript As String = String.Empty
 
     Dim hReadFromUPS_ms As Integer = 2000
     Dim hSecondsOnBatteryDictator As Integer = 300
@@ -155,7 +155,7 @@ Public Class ServerSettingsClass
         End Get
         Set(ByVal value As List(Of Net.IPAddress))
             hTargetIPs = value
-            If hBroadCast = True Then
+            If hBroadCast Then
                 ' This adds to the list just assigned, so a list passed in by a caller gains the
                 ' broadcast addresses too.
                 TargetIPs.AddRange(hNetwork.BroadCastIPs())
@@ -196,10 +196,10 @@ Public Class ServerSettingsClass
     <ComponentModel.Description("Script (.bat, .exe, etc) to run.")>
     Public Property ActionScript() As String
         Get
-            Return hScriptAction
+            Return hActionScript
         End Get
         Set(ByVal value As String)
-            hScriptAction = value.Trim
+            hActionScript = value.Trim
         End Set
     End Property
 
