@@ -61,7 +61,7 @@ Module Work
 
         Dim Output As New StringBuilder()
         For I = 0 To [Enum].GetValues(GetType(EventID)).Length - 1
-            Dim EventIDValue As Decimal = [Enum].GetValues(GetType(EventID))(I)
+            Dim EventIDValue As Integer = [Enum].GetValues(GetType(EventID))(I)
             Output.Append(EventIDValue)
             Output.Append(vbTab)
             Output.AppendLine([Enum].GetName(GetType(EventID), [Enum].GetValues(GetType(EventID))(I)))
@@ -151,7 +151,7 @@ Module Work
 
             If Not Status.Fresh Then Exit Sub
 
-            StatusBytes = BatteryStatusClass.ToBytes(Status.Online, Status.BatteryPercent, ServerSettings.InstallIDBytes).ToArray
+            StatusBytes = BatteryStatusClass.ToBytes(Status.Online, Status.BatteryPercent, ServerSettings.InstallIDBytes)
 
         End SyncLock
 
@@ -274,19 +274,19 @@ Module Work
 
         '  - if GUI on local TCP socket connected - persistently send last processed status as unicast
 
-        Static [Listen] As TcpListener = Nothing
-        Static [Clients] As New List(Of TcpClient)
+        Static Listen As TcpListener = Nothing
+        Static Clients As New List(Of TcpClient)
 
         Try
 
-            If [Listen] Is Nothing Then
-                [Listen] = New TcpListener(IPAddress.Parse("127.0.0.1"), ServerSettings.Port)
-                [Listen].Start()
+            If Listen Is Nothing Then
+                Listen = New TcpListener(IPAddress.Parse("127.0.0.1"), ServerSettings.Port)
+                Listen.Start()
             End If
 
         Catch ex As Exception
-            [Listen] = Nothing
-            [Clients].Clear()
+            Listen = Nothing
+            Clients.Clear()
             OGM.Log(OutgoingMessagesClass.MessageTypeEnum.Administrative,
                     "UpdateLocalGUI, start TCPL.", ex.Message,
                     EventLogEntryType.Error,
@@ -294,11 +294,11 @@ Module Work
         End Try
 
         Try
-            Do While [Listen].Pending
-                Dim NewClient = [Listen].AcceptTcpClient
+            Do While Listen.Pending
+                Dim NewClient = Listen.AcceptTcpClient
                 NewClient.ReceiveTimeout = 1000
                 NewClient.SendTimeout = 1000
-                [Clients].Add(NewClient)
+                Clients.Add(NewClient)
             Loop
         Catch ex As Exception
             OGM.Log(OutgoingMessagesClass.MessageTypeEnum.Administrative,
@@ -308,23 +308,23 @@ Module Work
         End Try
 
         Dim I = 0
-        Do While I < [Clients].Count
-            If Not [Clients](I).Connected Then
+        Do While I < Clients.Count
+            If Not Clients(I).Connected Then
                 Try
-                    [Clients](I).Close()
+                    Clients(I).Close()
                 Catch ex As Exception
                     OGM.Log(OutgoingMessagesClass.MessageTypeEnum.Administrative,
                             "UpdateLocalGUI, close client.", ex.Message,
                             EventLogEntryType.Error,
                             EventID.System)
                 End Try
-                [Clients].RemoveAt(I)
+                Clients.RemoveAt(I)
             Else
                 I += 1
             End If
         Loop
 
-        If [Clients].Count > 0 Then
+        If Clients.Count > 0 Then
 
             Dim LastStatus As String
 
@@ -332,7 +332,7 @@ Module Work
                 LastStatus = Status.ToString
             End SyncLock
 
-            For Each MClient In [Clients]
+            For Each MClient In Clients
 
                 Try
                     Using srClient As New StreamWriter(MClient.GetStream(), Encoding.UTF8, 1024, True)
@@ -698,8 +698,6 @@ Module Work
                 MStream.Position -= 3
 
                 MStream.Write(Hash, 0, Hash.Length)
-
-                MStream.Position = 0
 
                 Return MStream.ToArray
 
